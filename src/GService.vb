@@ -15,6 +15,7 @@ Public Class GService
 
     Public Sub New(ByVal session As GWSDTAService.GSession)
         MyBase.New(session)
+        GSynchronizer.CreateCounter(GSynchronizer.GetSerialNumberCounterKey(session.partner), session.mdb)
     End Sub
 
 #Region "Handshake properties"
@@ -770,7 +771,7 @@ Public Class GService
         Dim errlst As New List(Of GWSDTACommon.CancelationError)
 
         If ticketOrderItem Is Nothing Then
-            Return GetRejectedCancelation(ticketOrderItem, GetErrorInfo(ErrorCodeEnum.NoPersistentOrderItem))
+            Return {New GWSDTACommon.CancelationError(Nothing, Nothing, GetErrorInfo(ErrorCodeEnum.NoPersistentOrderItem))}
         End If
 
         If Not GetPublishedTicket(ticketOrderItem, pt) Then
