@@ -10,7 +10,6 @@ Namespace GDta
         End Enum
 
         Public Enum ELogType
-            Information
             Warning
         End Enum
     End Class
