@@ -31,6 +31,9 @@ Namespace GWSDTAService
             FlowLog.Add(requestId & "/" & bookerRequestId & " < " & trace)
         End Sub
 
+        ''' <summary>
+        ''' GService calls this one whatever IsFlowLog is, so it checks IsFlowLog itself.
+        ''' </summary>
         Public Sub TraceFromBookerFlow(requestId As String, locations As List(Of GDTASaleAPI.LocationStatusView))
             If IsFlowLog AndAlso locations IsNot Nothing Then FlowLog.Add(requestId & " < " & String.Join(",", locations.Select(Function(l) l.Status)))
         End Sub
