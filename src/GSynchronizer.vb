@@ -3,7 +3,7 @@ Imports GDta
 
 Friend Class GSynchronizer
     ' counter keys
-    Private Shared _counterLocks As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+    Private Shared _counterLocks As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)()
 
     Private Sub New()
     End Sub
@@ -17,7 +17,7 @@ Friend Class GSynchronizer
         End If
 
         If _counterLocks.ContainsKey(key) = False Then
-            _counterLocks.Add(key, key)
+            _counterLocks.TryAdd(key, key)
         End If
 
         Return result

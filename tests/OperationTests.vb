@@ -1,7 +1,3 @@
-' GSynchronizer registers counter keys in one shared dictionary that is not made for services
-' created at the same time, so the tests run one at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' One test for each operation, called as the web service calls it, through the example's host.
 ''' </summary>
