@@ -516,7 +516,6 @@ Public Class GService
     ''' </summary>
     Private Function GetValueInfoList(ByVal hshPermission As GDTASaleAPI.PermissionView) As GWSDTACommon.ValueInfo()
         Dim l As New List(Of GWSDTACommon.ValueInfo)
-        Dim valueInfo As New GWSDTACommon.ValueInfo
         If hshPermission.PurchasedDays > 0 Then
             Dim valueTotal As New GWSDTACommon.Value(hshPermission.PurchasedDays, GWSDTACommon.ValueUnitEnum.Days)
             Dim valueRemaining As New GWSDTACommon.Value(hshPermission.RemainingDays, GWSDTACommon.ValueUnitEnum.Days)

@@ -131,9 +131,6 @@ Namespace GWSDTACommon
         Public Used As Value
         Public Remaining As Value
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(total As Value, used As Value, remaining As Value)
             Me.Total = total
             Me.Used = used
