@@ -693,12 +693,9 @@ Public Class GService
         ElseIf TypeOf Identification Is BarcodeIdentification Then
             Dim bim As BarcodeIdentification = CType(Identification, BarcodeIdentification)
             Dim serial As String = GetBarcodeSerialNumber(bim.Identificator)
-            Dim luhn As String
             ' For barcodes, the check number is computed from the derived serial and is not read
             ' from the identification.
-            Dim luhnInt = 12
-            luhnInt = GGBasic.LuhnCheck(luhnInt.ToString(), serial)
-            luhn = luhnInt.ToString()
+            Dim luhn As String = GGBasic.LuhnCheck("12", serial).ToString()
             Select Case bim.Symbology
                 Case BarcodeSymbologyEnum.Code128
                     Return New GDTASaleAPI.DataCarrierIdView(GDevice.GDeclaration.EChipType.Barcode, serial, luhn, GDTASaleAPI.SymbologyEnum.Code128Symbology)
