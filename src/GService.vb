@@ -220,8 +220,8 @@ Public Class GService
 
                 ' The reservation id must parse as an Integer because it is sent as the permission
                 ' serial number.
-                Dim RD_RESERVATIONID As Integer
-                If Not Integer.TryParse(identifier.ACReservationId, RD_RESERVATIONID) Then
+                Dim acReservationId As Integer
+                If Not Integer.TryParse(identifier.ACReservationId, acReservationId) Then
                     session.AddNewAuditLog(GDeclaration.ELogType.Warning, GWSDTAService.GLogMaker.GetStateWithId("Invalid numeric reservation number", identifier.ACReservationId))
                     Continue For
                 End If
@@ -230,13 +230,13 @@ Public Class GService
                 Dim opview As New GDTASaleAPI.OrderItemView
                 With opview
                     .DatacarrierId = GetDatacarrierIdView(identifier.Identification)
-                    For Each property1 As GPublishedProperty In propertySet.properties
-                        .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(property1.PKey.Value, property1.PValue.Value), property1.PKey.Value)
+                    For Each publishedProperty As GPublishedProperty In propertySet.properties
+                        .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(publishedProperty.PKey.Value, publishedProperty.PValue.Value), publishedProperty.PKey.Value)
                     Next
 
                     .G7PermissionId.CompanyCode = session.partner.CashDeskCompanyCode.Value
                     .G7PermissionId.CashDeskCode = session.partner.CashDeskCode.Value
-                    .G7PermissionId.SerialNumber = RD_RESERVATIONID
+                    .G7PermissionId.SerialNumber = acReservationId
                 End With
                 ' Asks whether the item could be cancelled. A refusal is read as the permission
                 ' having been used, so any failure reported by the access system also shows up as
@@ -672,8 +672,8 @@ Public Class GService
                 If TypeOf attr Is StringAttribute And Not .Attributes.ExistItem(attr.Key) Then .Attributes.Add(New GDTASaleAPI.StringPropertyView(attr.Key, CType(attr, StringAttribute).Value), attr.Key)
             Next
 
-            For Each property1 As GPublishedProperty In propertyset.properties
-                .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(property1.PKey.Value, property1.PValue.Value), property1.PKey.Value)
+            For Each publishedProperty As GPublishedProperty In propertyset.properties
+                .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(publishedProperty.PKey.Value, publishedProperty.PValue.Value), publishedProperty.PKey.Value)
             Next
         End With
         Return saleManager.BookOrderItem(handshakeComView, opview)
@@ -783,8 +783,8 @@ Public Class GService
                 Dim opview As New GDTASaleAPI.OrderItemView
                 With opview
                     .DatacarrierId = GetDatacarrierIdView(tip.Identification)
-                    For Each property1 As GPublishedProperty In propertySet.properties
-                        .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(property1.PKey.Value, property1.PValue.Value), property1.PKey.Value)
+                    For Each publishedProperty As GPublishedProperty In propertySet.properties
+                        .DTAProperties.Add(New GDTASaleAPI.StringPropertyView(publishedProperty.PKey.Value, publishedProperty.PValue.Value), publishedProperty.PKey.Value)
                     Next
                     .ValidityStartDate = ticketOrderItem.ValidFrom
                     .G7PermissionId.CompanyCode = session.partner.CashDeskCompanyCode.Value
