@@ -269,9 +269,9 @@ Public Class GService
     ''' status is reported, under the partner's company code.
     ''' </summary>
     Protected Overrides Function CheckOnlineStatus_Implementation(ByVal requestId As String) As GWSDTACommon.AccessLocationItem()
-        Dim saleMGR As New GDTASaleAPI.ACHandShake.SaleManager
+        Dim saleManager As New GDTASaleAPI.ACHandShake.SaleManager
         Dim al As New List(Of GWSDTACommon.AccessLocationItem)
-        Dim lvlst As List(Of GDTASaleAPI.LocationStatusView) = saleMGR.CheckOnlineDTALocations(GDataProxy.GetComView(session.partner.CompanyCode.Value))
+        Dim lvlst As List(Of GDTASaleAPI.LocationStatusView) = saleManager.CheckOnlineDTALocations(GDataProxy.GetComView(session.partner.CompanyCode.Value))
         session.TraceFromBookerFlow(requestId, lvlst)
 
         If Not lvlst Is Nothing AndAlso lvlst.Count > 0 Then
@@ -329,14 +329,14 @@ Public Class GService
         Dim saleManager As New GDTASaleAPI.ACHandShake.SaleManager
         Dim errlst As New List(Of GWSDTACommon.IdentificationError)
 
-        For Each waitIdentification As GWSDTACommon.Identification In identifications
-            Dim dataCarrier As GDTASaleAPI.DataCarrierIdView = GetDatacarrierIdView(GetPersistIdentification(waitIdentification))
+        For Each identification As GWSDTACommon.Identification In identifications
+            Dim dataCarrier As GDTASaleAPI.DataCarrierIdView = GetDatacarrierIdView(GetPersistIdentification(identification))
 
-            Dim returnedvalue As GDTASaleAPI.ValidationView = saleManager.UnblockDataCarrier(handshakeComView, dataCarrier)
-            TraceToBookerFlow(requestId, dataCarrier.ToString(), returnedvalue)
-            TraceFromBookerFlow(requestId, dataCarrier.ToString(), returnedvalue)
-            If Not returnedvalue.Value Then
-                errlst.Add(New GWSDTACommon.IdentificationError(waitIdentification, returnedvalue.ErrorCode, returnedvalue.ErrorMessage))
+            Dim validView As GDTASaleAPI.ValidationView = saleManager.UnblockDataCarrier(handshakeComView, dataCarrier)
+            TraceToBookerFlow(requestId, dataCarrier.ToString(), validView)
+            TraceFromBookerFlow(requestId, dataCarrier.ToString(), validView)
+            If Not validView.Value Then
+                errlst.Add(New GWSDTACommon.IdentificationError(identification, validView.ErrorCode, validView.ErrorMessage))
             End If
         Next
         Return errlst.ToArray()
