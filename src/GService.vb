@@ -581,18 +581,18 @@ Public Class GService
 
         For Each toi As GDTAPersist.TicketOrderItem In orderItems
             If Not GetPublishedTicket(toi, pt) Then
-                SetConfirmations(toi, GetErrorInfo(GWSDTAService.GService.ErrorCodeEnum.CouldNotFindPublishedTicket))
+                SetConfirmations(toi, GetErrorInfo(ErrorCodeEnum.CouldNotFindPublishedTicket))
                 Continue For
             End If
 
             ' Tickets that are not controlled are confirmed without contacting the access system.
             If Not pt.IsControlled.Value Then
-                SetConfirmations(toi, GetErrorInfo(GWSDTAService.GService.ErrorCodeEnum.NoError))
+                SetConfirmations(toi, GetErrorInfo(ErrorCodeEnum.NoError))
                 Continue For
             End If
 
             If Not propertySet.HasProperty(pt, session.mdb) Then
-                SetConfirmations(toi, GetErrorInfo(GWSDTAService.GService.ErrorCodeEnum.NoDTAPropertyFound))
+                SetConfirmations(toi, GetErrorInfo(ErrorCodeEnum.NoDTAPropertyFound))
                 Continue For
             End If
 
