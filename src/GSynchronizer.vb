@@ -16,9 +16,7 @@ Friend Class GSynchronizer
             result = New GCounter(key, 0).AddNew(mdb, True)
         End If
 
-        If _counterLocks.ContainsKey(key) = False Then
-            _counterLocks.TryAdd(key, key)
-        End If
+        _counterLocks.TryAdd(key, key)
 
         Return result
     End Function
